@@ -164,7 +164,7 @@ Public Class Renderer
         sTemp = sTemp & "SMS-AccountId:=" & Account & vbCrLf
         sTemp = sTemp & "SMS-SecurityKey:=" & Password & vbCrLf
         With System.Diagnostics.FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly.Location)
-            sTemp = sTemp & "SMS-Version:=" & .FileMajorPart & .FileMinorPart & .FileBuildPart
+            sTemp = sTemp & "SMS-Version:=" & .FileMajorPart & .FileMinorPart & .FileBuildPart & vbCrLf
         End With
         sTemp = sTemp & "SMS-BPID:=0" & vbCrLf
         If PictureFile <> "" Then

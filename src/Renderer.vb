@@ -81,7 +81,7 @@ Public Class Renderer
 
         If Not IsNothing(PictureFile) And PictureFile <> "" Then
             If Len(PictureFile) > 4 Then
-                If Right(PictureFile, 4) <> ".jpg" Then
+                If LCase(Right(PictureFile, 4)) <> ".jpg" Then
                     ErrorText = "Invalid picture format, must be .jpg"
                     Send = 1
                     Exit Function
@@ -149,7 +149,7 @@ Public Class Renderer
 
         If Not IsNothing(PictureFile) And PictureFile <> "" Then
             If Len(PictureFile) > 4 Then
-                If Right(PictureFile, 4) <> ".jpg" Then
+                If LCase(Right(PictureFile, 4)) <> ".jpg" Then
                     ErrorText = "Invalid picture format, must be .jpg"
                     Translate = 1
                     Exit Function

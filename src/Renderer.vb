@@ -91,8 +91,8 @@ Public Class Renderer
             End If
         End If
 
-        Dim objMail As System.Net.Mail.MailMessage
-        Dim smtpClient As System.Net.Mail.SmtpClient
+        Dim objMail As System.Net.Mail.MailMessage = Nothing
+        Dim smtpClient As System.Net.Mail.SmtpClient = Nothing
         Dim myex As Exception
 
         Try
@@ -116,6 +116,9 @@ Public Class Renderer
             ErrorText = "Message send error : " & myex.Message
             Send = 1
             Exit Function
+        Finally
+            If Not IsNothing(objMail) Then objMail.Dispose()
+            If Not IsNothing(smtpClient) Then smtpClient.Dispose()
         End Try
 
         Send = 0

@@ -186,7 +186,7 @@ Public Class Renderer
 
     End Function
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         ErrorText = ""
         Message = ""
         Account = ""
@@ -196,7 +196,7 @@ Public Class Renderer
 
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
     Public Function MyDecrypt(ByRef inpw)

@@ -25,7 +25,7 @@ Public Class Renderer
     Private Declare Function InternetGetConnectedState Lib "wininet.dll" (ByRef lpdwFlags As Integer, ByVal dwReserved As Integer) As Integer
     Public Function GetINetStatus() As Boolean
         Dim lpdFlags As Integer
-        GetINetStatus = InternetGetConnectedState(lpdFlags, 0&)
+        GetINetStatus = InternetGetConnectedState(lpdFlags, 0)
     End Function
 
     Public Sub AddRecipient(ByRef RecipientPhone As String, ByRef RecipientName As String)
@@ -93,12 +93,11 @@ Public Class Renderer
 
         Dim objMail As System.Net.Mail.MailMessage = Nothing
         Dim smtpClient As System.Net.Mail.SmtpClient = Nothing
-        Dim myex As Exception
 
         Try
             objMail = New Net.Mail.MailMessage
             With objMail
-                .From = New System.Net.Mail.MailAddress("" & ReplyName & "<" & ReplyAddress & ">")
+                .From = New System.Net.Mail.MailAddress(ReplyName & "<" & ReplyAddress & ">")
                 .To.Add(New Net.Mail.MailAddress(MailAddress))
                 .Subject = ".Net TxT Message object"
                 .Body = TranslatedMessage
@@ -112,7 +111,7 @@ Public Class Renderer
             smtpClient.Host = MailServer
             smtpClient.Port = 25
             smtpClient.Send(objMail)
-        Catch myex
+        Catch myex As Exception
             ErrorText = "Message send error : " & myex.Message
             Send = 1
             Exit Function
@@ -207,7 +206,6 @@ Public Class Renderer
 
 
 
-        Dim ps = passwd
         iteration = 1
         Dim lTemp = Len(inpw1)
         ReDim bytes((lTemp \ 2) - 1)
@@ -218,7 +216,7 @@ Public Class Renderer
         iteration = 1
         sintmp = ""
         For i = 0 To UBound(bytes)
-            sintmp = sintmp & Chr(bytes(i) - Asc(Mid(ps, iteration, 1)))
+            sintmp = sintmp & Chr(bytes(i) - Asc(Mid(passwd, iteration, 1)))
             iteration = iteration + 1
             If iteration > numch Then iteration = 1
         Next
@@ -231,11 +229,10 @@ Public Class Renderer
         Dim i, sintmp, iteration
 
 
-        Dim ps = passwd
         iteration = 1
         Dim ths = ""
         For i = 1 To Len(inpw)
-            ths = ths & Chr(Asc(Mid(inpw, i, 1)) + Asc(Mid(ps, iteration, 1)))
+            ths = ths & Chr(Asc(Mid(inpw, i, 1)) + Asc(Mid(passwd, iteration, 1)))
             iteration = iteration + 1
             If iteration > numch Then iteration = 1
         Next
